@@ -427,7 +427,7 @@ Public Class SolriVik
                 Writer.Write("(+)Cash Sales       :")
                 Writer.WriteLine(TillSales(0).PadLeft(19))
                 Writer.Write("(+)Cash Receipt     :")
-                Writer.WriteLine(TillReceipts(2).PadLeft(19))
+                Writer.WriteLine(TillReceipts(0).PadLeft(19))
                 Writer.WriteLine("                      ------------------")
                 ' Unlabelled subtotal, right-aligned to 40: cash-flow field 1, cash sales plus
                 ' cash receipts.

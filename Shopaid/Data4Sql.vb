@@ -5,7 +5,7 @@ Namespace Fennoren.Shopaid.Data4Sql
     Public Module Database
 
         ''' <summary>Name of the host configuration's connectionStrings entry for the store database.</summary>
-        Public Const ConnectionName As String = "StoreDatabase"
+        Private Const ConnectionName As String = "StoreDatabase"
 
         ''' <summary>
         ''' A new, closed connection to the store database, made by the provider that the

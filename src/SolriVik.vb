@@ -30,8 +30,8 @@ Public Class SolriVik
     Private Cmd As DbCommand
     Private Da As DbDataAdapter
     ''' <summary>
-    ''' These fields carry working totals and the slip string between calls and are not reset,
-    ''' so one instance prints one slip at a time.
+    ''' These fields carry working totals and the close slip's result string. They are set
+    ''' again on each call, so one instance prints one slip at a time.
     ''' </summary>
     Private TotalSales As Double = 0
     Private OtherSales As Double = 0
@@ -850,9 +850,10 @@ Public Class SolriVik
         End Try
 
         ' Only the sales table is checked for rows. When it is empty nothing is appended and
-        ' the class-level Result is returned unchanged, which is an empty string on a new
-        ' instance. The caller then fails on the split and reports ErrorCheck 12. Tables 1 to
-        ' 4 must each hold at least one row, or the row lookup throws.
+        ' the class-level Result, cleared here, is returned empty. The caller then fails on
+        ' the split and reports ErrorCheck 12. Tables 1 to 4 must each hold at least one row,
+        ' or the row lookup throws.
+        Result = ""
         If DS.Tables(0).Rows.Count > 0 Then
 
             Try

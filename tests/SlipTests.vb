@@ -27,8 +27,8 @@ INSERT INTO PettyCash VALUES (7, 1, 5, 'In', 60);
         DbProviderFactories.RegisterFactory(SqlServerStandInFactory.ProviderName, SqlServerStandInFactory.Instance)
     End Sub
 
-    ''' <summary>Makes the database with Rows and then Changes, prints Mode and returns the slip's lines.</summary>
-    Private Shared Function Print(ByVal Mode As String, Optional ByVal Changes As String = "", Optional ByVal StoreCode As Integer = 7) As String()
+    ''' <summary>Makes the database with Rows and then Changes, prints Mode (on Printer, else a new one) and returns the slip's lines.</summary>
+    Private Shared Function Print(ByVal Mode As String, Optional ByVal Changes As String = "", Optional ByVal StoreCode As Integer = 7, Optional ByVal Printer As ITillPrint = Nothing) As String()
         File.Delete("tests.db")
         Using Con As New SqliteConnection("Data Source=tests.db;Pooling=False")
             Con.Open()
@@ -37,7 +37,7 @@ INSERT INTO PettyCash VALUES (7, 1, 5, 'In', 60);
                 Command.ExecuteNonQuery()
             End Using
         End Using
-        Dim Printer As ITillPrint = New SolriVik
+        If Printer Is Nothing Then Printer = New SolriVik
         Printer.Mode = Mode
         Printer.StoreCode = StoreCode
         Printer.TerminalNumber = 1
@@ -87,6 +87,15 @@ INSERT INTO PettyCash VALUES (7, 1, 5, 'In', 60);
         Dim Slip = Print("close", Changes)
         Assert.Contains("(-)Cash Pickup      :" & PickedUp.PadLeft(19), Slip)
         Assert.Contains("   Closing Balance  :" & Closing.PadLeft(19), Slip)
+    End Sub
+
+    <Fact>
+    Public Sub SecondCloseWithNoSalesRowFailsInsteadOfReprintingTheFirst()
+        Dim Printer As ITillPrint = New SolriVik
+        Print("close", , , Printer)
+        Dim Failure = Assert.Throws(Of ApplicationException)(Sub() Print("close", "DELETE FROM Sales;
+            UPDATE Procedures SET Body = replace(Body, '@TID;', '@TID GROUP BY TillID;');", , Printer))
+        Assert.EndsWith("ErrorCheck : 12", Failure.Message)
     End Sub
 
     <Theory>

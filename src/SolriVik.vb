@@ -44,9 +44,9 @@ Public Class SolriVik
     Private QStrXml As XmlDocument
     Private Sr As StreamReader
     Private xmlString As String
-    Private AmounttandCount() As String
+    Private AmountAndCount() As String
     Private i As Integer
-    Private temp As Int32
+    Private LastSpace As Int32
 
 
     ''' <summary>
@@ -177,9 +177,9 @@ Public Class SolriVik
                     ' Substring throws and the print ends with ErrorCheck 6. The second piece
                     ' keeps its leading space and is cut to 40 characters, so anything beyond
                     ' is not printed.
-                    temp = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
-                    Address = Address & Left(tempValue.Substring(0, temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, temp), LineLength).Length / 2) & vbCrLf
-                    Address = Address & Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).Length / 2) & vbCrLf
+                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
+                    Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
             End If
 
@@ -199,9 +199,9 @@ Public Class SolriVik
                     Address = Address & Left(tempValue, LineLength).PadLeft(LineLength / 2 + Left(tempValue, LineLength).Length / 2) & vbCrLf
                 Else
                     ' Same split rule as Address1; a failure here reports ErrorCheck 7.
-                    temp = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
-                    Address = Address & Left(tempValue.Substring(0, temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, temp), LineLength).Length / 2) & vbCrLf
-                    Address = Address & Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).Length / 2) & vbCrLf
+                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
+                    Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
             End If
 
@@ -221,9 +221,9 @@ Public Class SolriVik
                     Address = Address & Left(tempValue, LineLength).PadLeft(LineLength / 2 + Left(tempValue, LineLength).Length / 2) & vbCrLf
                 Else
                     ' Same split rule as Address1; a failure here reports ErrorCheck 8.
-                    temp = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
-                    Address = Address & Left(tempValue.Substring(0, temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, temp), LineLength).Length / 2) & vbCrLf
-                    Address = Address & Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(temp, tempValue.Length - temp), LineLength).Length / 2) & vbCrLf
+                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
+                    Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
             End If
 
@@ -314,14 +314,14 @@ Public Class SolriVik
             ElseIf Print_Mode = "close" Then
 
                 ErrCheck = "12"
-                ' GenerateTransXMLIsland returns one pipe-separated string, and the list only
+                ' BuildCloseSummary returns one pipe-separated string, and the list only
                 ' wraps it so that Result(0) is that string. This local Result array hides the
-                ' class-level Result string that GenerateTransXMLIsland fills.
-                CashDenominationList.Add(GenerateTransXMLIsland())
+                ' class-level Result string that BuildCloseSummary fills.
+                CashDenominationList.Add(BuildCloseSummary())
                 Result = CashDenominationList.ToArray()
 
                 ' CashDe must hold at least eight groups in the layout built by
-                ' GenerateTransXMLIsland. A missing group raises IndexOutOfRangeException,
+                ' BuildCloseSummary. A missing group raises IndexOutOfRangeException,
                 ' reported as ErrorCheck 12.
                 CashDe = Result(0).Split("|")
                 Paras = CashDe(0).Split(":")
@@ -340,12 +340,12 @@ Public Class SolriVik
                 'Below CashDe(4) Has the Till Declared
                 Paras = CashDe(4).Split(":")
                 Dim TillDeclared() As String = Paras
-                'Below CashDe(5) Has the Declared Summary
+                'Below CashDe(5) Has the Shortages
                 Paras = CashDe(5).Split(":")
-                Dim DeclaredSummary() As String = Paras
-                'Below CashDe(6) Has the Shortage and excess summary
+                Dim Shortages() As String = Paras
+                'Below CashDe(6) Has the Excesses
                 Paras = CashDe(6).Split(":")
-                Dim ShortageAndExcess() As String = Paras
+                Dim Excesses() As String = Paras
                 'Below CashDe(7) Has the Petty Cash In and out information
                 Paras = CashDe(7).Split(":")
                 Dim PettyCash() As String = Paras
@@ -473,20 +473,20 @@ Public Class SolriVik
                 Writer.WriteLine()
 
                 Writer.Write("Cash   :")
-                Writer.Write(Format(DeclaredSummary(0), "").PadLeft(13))
-                Writer.WriteLine(ShortageAndExcess(0).PadLeft(19))
+                Writer.Write(Format(Shortages(0), "").PadLeft(13))
+                Writer.WriteLine(Excesses(0).PadLeft(19))
 
                 Writer.Write("Coupon :")
-                Writer.Write(Format(DeclaredSummary(1), "").PadLeft(13))
-                Writer.WriteLine(ShortageAndExcess(1).PadLeft(19))
+                Writer.Write(Format(Shortages(1), "").PadLeft(13))
+                Writer.WriteLine(Excesses(1).PadLeft(19))
 
                 Writer.Write("Card   :")
-                Writer.Write(Format(DeclaredSummary(2), "").PadLeft(13))
-                Writer.WriteLine(ShortageAndExcess(2).PadLeft(19))
+                Writer.Write(Format(Shortages(2), "").PadLeft(13))
+                Writer.WriteLine(Excesses(2).PadLeft(19))
 
                 Writer.Write("Cheque :")
-                Writer.Write(Format(DeclaredSummary(3), "").PadLeft(13))
-                Writer.WriteLine(ShortageAndExcess(3).PadLeft(19))
+                Writer.Write(Format(Shortages(3), "").PadLeft(13))
+                Writer.WriteLine(Excesses(3).PadLeft(19))
 
                 Writer.WriteLine("".PadLeft(LineLength, "-"))
                 Writer.WriteLine("")
@@ -526,29 +526,29 @@ Public Class SolriVik
                 ' or the print fails with ErrorCheck 13.
                 Paras = CType(TH, GenericTillHeader).CashDenomination.Split("|")
 
-                AmounttandCount = Paras(0).Split(":")
-                t1000 = AmounttandCount(1)
+                AmountAndCount = Paras(0).Split(":")
+                t1000 = AmountAndCount(1)
 
-                AmounttandCount = Paras(1).Split(":")
-                t500 = AmounttandCount(1)
+                AmountAndCount = Paras(1).Split(":")
+                t500 = AmountAndCount(1)
 
-                AmounttandCount = Paras(2).Split(":")
-                t100 = AmounttandCount(1)
+                AmountAndCount = Paras(2).Split(":")
+                t100 = AmountAndCount(1)
 
-                AmounttandCount = Paras(3).Split(":")
-                t50 = AmounttandCount(1)
+                AmountAndCount = Paras(3).Split(":")
+                t50 = AmountAndCount(1)
 
-                AmounttandCount = Paras(4).Split(":")
-                t20 = AmounttandCount(1)
+                AmountAndCount = Paras(4).Split(":")
+                t20 = AmountAndCount(1)
 
-                AmounttandCount = Paras(5).Split(":")
-                t10 = AmounttandCount(1)
+                AmountAndCount = Paras(5).Split(":")
+                t10 = AmountAndCount(1)
 
-                AmounttandCount = Paras(6).Split(":")
-                t5 = AmounttandCount(1)
+                AmountAndCount = Paras(6).Split(":")
+                t5 = AmountAndCount(1)
 
-                AmounttandCount = Paras(7).Split(":")
-                tCoins = AmounttandCount(1)
+                AmountAndCount = Paras(7).Split(":")
+                tCoins = AmountAndCount(1)
 
                 ' Val turns a blank or non-numeric field into 0 instead of failing. Example: a
                 ' field of 3 prints 3000.00.
@@ -613,24 +613,24 @@ Public Class SolriVik
                 Dim CDT As Double = 0
                 For k As Integer = 0 To PL - 2
 
-                    AmounttandCount = Paras(k).Split(":")
+                    AmountAndCount = Paras(k).Split(":")
 
                     ' One Currency lookup per group. The code goes unquoted into the filter,
                     ' so it must be numeric.
-                    CU = New Currency("CurrencyCode=" & AmounttandCount(0), Con)
+                    CU = New Currency("CurrencyCode=" & AmountAndCount(0), Con)
 
-                    Dim CurrenyDes As String = ""
+                    Dim CurrencyDescription As String = ""
 
-                    CurrenyDes = (CType(CU, GenericCurrency).CurrencyDescription)
+                    CurrencyDescription = (CType(CU, GenericCurrency).CurrencyDescription)
 
                     ' CDbl throws on a blank or non-numeric amount or count, unlike Val in the
                     ' plain declaration. Example: "1:500:3|2:100:4|" prints 1500.00 and 400.00
                     ' for a total of 1900.00.
-                    Writer.WriteLine(CurrenyDes.PadLeft(14) & AmounttandCount(1).PadLeft(8) & _
-                    "*".PadLeft(3) & AmounttandCount(2).PadLeft(3) & _
-                    "=".PadLeft(4) & Format(CDbl(AmounttandCount(1)) * CDbl(AmounttandCount(2)), "Fixed").PadLeft(8))
+                    Writer.WriteLine(CurrencyDescription.PadLeft(14) & AmountAndCount(1).PadLeft(8) & _
+                    "*".PadLeft(3) & AmountAndCount(2).PadLeft(3) & _
+                    "=".PadLeft(4) & Format(CDbl(AmountAndCount(1)) * CDbl(AmountAndCount(2)), "Fixed").PadLeft(8))
 
-                    CDT = CDT + (CDbl(AmounttandCount(1)) * CDbl(AmounttandCount(2)))
+                    CDT = CDT + (CDbl(AmountAndCount(1)) * CDbl(AmountAndCount(2)))
 
                 Next
 
@@ -810,7 +810,7 @@ Public Class SolriVik
     ''' procedure must return sales, receipts, payments, pickups and petty cash in that order.
     ''' TH must already be loaded.
     ''' </summary>
-    Private Function GenerateTransXMLIsland() As String
+    Private Function BuildCloseSummary() As String
 
         Dim Adaptor As DbDataAdapter = Nothing
         Dim Command As DbCommand = Nothing
@@ -897,16 +897,15 @@ Public Class SolriVik
                 End Try
 
 
-                Dim ShortageAndExcess As Double = 0
-                ' Despite its name, this is the expected closing cash (balance less pickups),
-                ' not a difference. Example: 1800 - 1000 = 800. The declared cash is compared
-                ' with it below.
-                ShortageAndExcess = CashBalance - CashPicked
+                Dim ClosingBalance As Double = 0
+                ' The expected closing cash: the balance less pickups. Example: 1800 - 1000 =
+                ' 800. The declared cash is compared with it below.
+                ClosingBalance = CashBalance - CashPicked
 
                 ' Cash-flow group: 0 opening balance, 1 cash sales plus cash receipts, 2 cash
                 ' payments, 3 balance, 4 pickups, 5 expected closing. A trailing colon comes
                 ' before the pipe.
-                Result = Result & Format(CType(TH, GenericTillHeader).OpeningBalance, "0.00") & ":" & Format(CashRecTotal, "0.00") & ":" & DS.Tables(2).Rows(0).Item("CashPay") & ":" & Format(CashBalance, "0.00") & ":" & Format(CashPicked, "0.00") & ":" & Format(ShortageAndExcess, "0.00") & ":" & "|"
+                Result = Result & Format(CType(TH, GenericTillHeader).OpeningBalance, "0.00") & ":" & Format(CashRecTotal, "0.00") & ":" & DS.Tables(2).Rows(0).Item("CashPay") & ":" & Format(CashBalance, "0.00") & ":" & Format(CashPicked, "0.00") & ":" & Format(ClosingBalance, "0.00") & ":" & "|"
                 ' Declared group: 0 to 3 are the cash, coupon, card and cheque values. Fields
                 ' 4 to 6 are the coupon, card-slip and cheque counts. Counts also go through
                 ' "0.00", so 3 coupons prints as 3.00.
@@ -924,7 +923,7 @@ Public Class SolriVik
                     ' payments. A negative difference is flipped to positive and anything else
                     ' becomes 0. Example: expected 800, declared 750 gives a cash shortage of
                     ' 50.00. IIf evaluates both branches, so every operand must be numeric.
-                    Result = Result & Format(IIf((CType(TH, GenericTillHeader).CashDeclared - ShortageAndExcess) < 0, (CType(TH, GenericTillHeader).CashDeclared - ShortageAndExcess) * -1, 0), "0.00") & ":" & Format(IIf(CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") < 0, (CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales")) * -1, 0), "0.00") & ":" & _
+                    Result = Result & Format(IIf((CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) < 0, (CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) * -1, 0), "0.00") & ":" & Format(IIf(CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") < 0, (CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales")) * -1, 0), "0.00") & ":" & _
                                               Format(IIf(CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") < 0, (CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales")) * -1, 0), "0.00") & ":" & _
                                               Format(IIf(CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") < 0, (CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay")) * -1, 0), "0.00") & "|"
                 End If
@@ -936,7 +935,7 @@ Public Class SolriVik
                     ' minus reference. Cash excess is also forced to 0 when the expected
                     ' closing cash is exactly 0. Example: expected 800, declared 850 gives
                     ' 50.00.
-                    Result = Result & Format(IIf(Not ShortageAndExcess = 0, IIf((CType(TH, GenericTillHeader).CashDeclared - ShortageAndExcess) > 0, CType(TH, GenericTillHeader).CashDeclared - ShortageAndExcess, 0), 0), "0.00") & ":" & _
+                    Result = Result & Format(IIf(Not ClosingBalance = 0, IIf((CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) > 0, CType(TH, GenericTillHeader).CashDeclared - ClosingBalance, 0), 0), "0.00") & ":" & _
                                               Format(IIf(CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") > 0, CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales"), 0), "0.00") & ":" & _
                                               Format(IIf(CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") > 0, CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales"), 0), "0.00") & ":" & _
                                               Format(IIf(CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") > 0, CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay"), 0), "0.00") & "|"

@@ -70,9 +70,6 @@ Public Class SolriVik
         Dim StoreDetailNode As XmlNode
         Dim StoreDetailXml As XmlDocument
 
-        Dim CashDenominationList As New List(Of String)
-        Dim Result() As String = Nothing
-
         Try
             ErrCheck = "1"
 
@@ -314,17 +311,10 @@ Public Class SolriVik
             ElseIf Print_Mode = "close" Then
 
                 ErrCheck = "12"
-                ' BuildCloseSummary returns one pipe-separated string, and the list only
-                ' wraps it so that Result(0) is that string. This local Result array hides the
-                ' class-level Result string that BuildCloseSummary fills.
-                CashDenominationList.Add(BuildCloseSummary())
-                Result = CashDenominationList.ToArray()
-
                 ' CashDe must hold at least eight groups in the layout built by
                 ' BuildCloseSummary. A missing group raises IndexOutOfRangeException,
                 ' reported as ErrorCheck 12.
-                CashDe = Result(0).Split("|")
-                Paras = CashDe(0).Split(":")
+                CashDe = BuildCloseSummary().Split("|")
                 'Below CashDe(0) Has the Till Sales
                 Paras = CashDe(0).Split(":")
                 Dim TillSales() As String = Paras

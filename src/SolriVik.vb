@@ -174,7 +174,7 @@ Public Class SolriVik
                     ' Substring throws and the print ends with ErrorCheck 6. The second piece
                     ' keeps its leading space and is cut to 40 characters, so anything beyond
                     ' is not printed.
-                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    LastSpace = tempValue.Substring(0, LineLength).LastIndexOf(" ")
                     Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
                     Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
@@ -196,7 +196,7 @@ Public Class SolriVik
                     Address = Address & Left(tempValue, LineLength).PadLeft(LineLength / 2 + Left(tempValue, LineLength).Length / 2) & vbCrLf
                 Else
                     ' Same split rule as Address1; a failure here reports ErrorCheck 7.
-                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    LastSpace = tempValue.Substring(0, LineLength).LastIndexOf(" ")
                     Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
                     Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
@@ -218,7 +218,7 @@ Public Class SolriVik
                     Address = Address & Left(tempValue, LineLength).PadLeft(LineLength / 2 + Left(tempValue, LineLength).Length / 2) & vbCrLf
                 Else
                     ' Same split rule as Address1; a failure here reports ErrorCheck 8.
-                    LastSpace = tempValue.Substring(0, LineLength).ToString().LastIndexOf(" ")
+                    LastSpace = tempValue.Substring(0, LineLength).LastIndexOf(" ")
                     Address = Address & Left(tempValue.Substring(0, LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(0, LastSpace), LineLength).Length / 2) & vbCrLf
                     Address = Address & Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).PadLeft(LineLength / 2 + Left(tempValue.Substring(LastSpace, tempValue.Length - LastSpace), LineLength).Length / 2) & vbCrLf
                 End If
@@ -345,7 +345,7 @@ Public Class SolriVik
                 Writer.WriteLine("----------------".PadLeft(20 + ("Till Information".Length / 2)))
                 ' Writes only spaces. The width is 20 plus half the header length, so a
                 ' 120-character Address gives 80 spaces.
-                Writer.WriteLine("".PadLeft(20 + (Address.ToString.Length / 2)))
+                Writer.WriteLine("".PadLeft(20 + (Address.Length / 2)))
 
                 Writer.WriteLine("Terminal Number    : " & CStr(Print_TerminalNumber))
                 Writer.WriteLine("User               : " & Print_UserName)

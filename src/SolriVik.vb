@@ -295,7 +295,7 @@ Public Class SolriVik
                 Writer.WriteLine("Terminal No : " & CStr(Print_TerminalNumber))
                 Writer.WriteLine("User Name   : " & Print_UserName)
                 ' TH was selected with TillStatus = 0, so this prints the opening balance.
-                Writer.WriteLine("Amount      : " & Format(IIf(TH.TillStatus = 0, TH.OpeningBalance.ToString, ""), "Fixed"))
+                Writer.WriteLine("Amount      : " & Format(IIf(CType(TH, GenericTillHeader).TillStatus = 0, CType(TH, GenericTillHeader).OpeningBalance.ToString, ""), "Fixed"))
                 Writer.WriteLine()
                 Writer.WriteLine()
                 Writer.WriteLine("Signature   : ")
@@ -350,10 +350,10 @@ Public Class SolriVik
                 Writer.WriteLine("Terminal Number    : " & CStr(Print_TerminalNumber))
                 Writer.WriteLine("User               : " & Print_UserName)
                 ' 12-hour clock, with AM/PM appended directly after the seconds.
-                Writer.WriteLine("Opened Date & Time : " & Format(TH.OpenTime, "dd/MM/yy hh:mm:sstt"))
+                Writer.WriteLine("Opened Date & Time : " & Format(CType(TH, GenericTillHeader).OpenTime, "dd/MM/yy hh:mm:sstt"))
                 ' IIf evaluates both arguments, so CloseTime is formatted even for a till that
                 ' is still open.
-                Writer.WriteLine("Closed Date & Time : " & IIf(TH.TillStatus = 1, Format(TH.CloseTime, "dd/MM/yy hh:mm:sstt"), "Not Closed"))
+                Writer.WriteLine("Closed Date & Time : " & IIf(CType(TH, GenericTillHeader).TillStatus = 1, Format(CType(TH, GenericTillHeader).CloseTime, "dd/MM/yy hh:mm:sstt"), "Not Closed"))
                 Writer.WriteLine("".PadLeft(LineLength, "-"))
 
                 'Sales Information
@@ -505,7 +505,7 @@ Public Class SolriVik
                 Writer.WriteLine("TillOpen Date&Time:" & Print_OpenDate)
                 Writer.WriteLine("".PadLeft(40, "-"))
                 Writer.WriteLine()
-                Writer.WriteLine("Opening Cash          :" & Format(TH.OpeningBalance, "Fixed").PadLeft(17))
+                Writer.WriteLine("Opening Cash          :" & Format(CType(TH, GenericTillHeader).OpeningBalance, "Fixed").PadLeft(17))
                 Writer.WriteLine()
                 Writer.WriteLine("Cash Denomination     :")
                 Writer.WriteLine()
@@ -514,7 +514,7 @@ Public Class SolriVik
                 ' 6 map to 1000, 500, 100, 50, 20, 10 and 5, group 7 to coins, and field 1 of
                 ' each is used. The string needs at least eight groups of two or more fields,
                 ' or the print fails with ErrorCheck 13.
-                Paras = TH.CashDenomination.Split("|")
+                Paras = CType(TH, GenericTillHeader).CashDenomination.Split("|")
 
                 AmountAndCount = Paras(0).Split(":")
                 t1000 = AmountAndCount(1)
@@ -554,18 +554,18 @@ Public Class SolriVik
 
                 ' VB converts the string "40" to the Integer width.
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Total Cash In Hand    :" & Format(TH.CashDeclared, "Fixed").PadLeft(17))
+                Writer.WriteLine("Total Cash In Hand    :" & Format(CType(TH, GenericTillHeader).CashDeclared, "Fixed").PadLeft(17))
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Coupons In Hand       :" & "NOs ".PadLeft(7) & TH.NoOfCouponsDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.CouponDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Coupons In Hand       :" & "NOs ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfCouponsDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).CouponDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Card Slips In Hand    :" & "NOs ".PadLeft(7) & TH.NoOfCardSlipsDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.CardDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Card Slips In Hand    :" & "NOs ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfCardSlipsDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).CardDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Cheques In Hand       :" & "NOs ".PadLeft(7) & TH.NoOfChequesDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.ChequeDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Cheques In Hand       :" & "NOs ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfChequesDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).ChequeDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("".PadLeft(40, "-"))
                 Writer.WriteLine()
@@ -589,7 +589,7 @@ Public Class SolriVik
                 Writer.WriteLine("TillOpen Date&Time:" & Print_OpenDate)
                 Writer.WriteLine("".PadLeft(40, "-"))
                 Writer.WriteLine()
-                Writer.WriteLine("Opening Cash          :" & Format(TH.OpeningBalance, "Fixed").PadLeft(17))
+                Writer.WriteLine("Opening Cash          :" & Format(CType(TH, GenericTillHeader).OpeningBalance, "Fixed").PadLeft(17))
                 Writer.WriteLine()
                 Writer.WriteLine("Cash Denomination     :")
                 Writer.WriteLine()
@@ -597,7 +597,7 @@ Public Class SolriVik
                 ' Multi-currency groups are code:amount:count. The string ends with "|", so
                 ' the last split element is empty and the loop stops at PL - 2. An empty
                 ' string runs no iterations and totals 0.
-                Paras = TH.CashDenominationForMC.Split("|")
+                Paras = CType(TH, GenericTillHeader).CashDenominationForMC.Split("|")
 
                 Dim PL As Integer = Paras.Length
                 Dim CDT As Double = 0
@@ -611,7 +611,7 @@ Public Class SolriVik
 
                     Dim CurrencyDescription As String = ""
 
-                    CurrencyDescription = CU.CurrencyDescription
+                    CurrencyDescription = (CType(CU, GenericCurrency).CurrencyDescription)
 
                     ' CDbl throws on a blank or non-numeric amount or count, unlike Val in the
                     ' plain declaration. Example: "1:500:3|2:100:4|" prints 1500.00 and 400.00
@@ -629,18 +629,18 @@ Public Class SolriVik
                 ' header, so the two can differ.
                 Writer.WriteLine("Total                 :" & Format(CDT, "Fixed").PadLeft(17))
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Total Cash In Hand    :" & Format(TH.CashDeclared, "Fixed").PadLeft(17))
+                Writer.WriteLine("Total Cash In Hand    :" & Format(CType(TH, GenericTillHeader).CashDeclared, "Fixed").PadLeft(17))
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Coupons In Hand       :" & "Nos ".PadLeft(7) & TH.NoOfCouponsDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.CouponDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Coupons In Hand       :" & "Nos ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfCouponsDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).CouponDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Card Slips In Hand    :" & "NOs ".PadLeft(7) & TH.NoOfCardSlipsDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.CardDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Card Slips In Hand    :" & "NOs ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfCardSlipsDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).CardDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("------------------".PadLeft("40"))
-                Writer.WriteLine("Cheques In Hand       :" & "NOs ".PadLeft(7) & TH.NoOfChequesDeclared.ToString.PadLeft(10))
-                Writer.WriteLine("Value ".PadLeft(30) & Format(TH.ChequeDeclared, "Fixed").PadLeft(10))
+                Writer.WriteLine("Cheques In Hand       :" & "NOs ".PadLeft(7) & CType(TH, GenericTillHeader).NoOfChequesDeclared.ToString.PadLeft(10))
+                Writer.WriteLine("Value ".PadLeft(30) & Format(CType(TH, GenericTillHeader).ChequeDeclared, "Fixed").PadLeft(10))
 
                 Writer.WriteLine("".PadLeft(40, "-"))
                 Writer.WriteLine()
@@ -869,14 +869,14 @@ Public Class SolriVik
                 CashRecTotal = DS.Tables(0).Rows(0).Item("CashSales") + DS.Tables(1).Rows(0).Item("CashRec")
                 ' Expected cash before pickups: the opening balance plus cash sales and cash
                 ' receipts, less cash payments. Example: 500 + (1200 + 300) - 200 = 1800.
-                CashBalance = (TH.OpeningBalance + CashRecTotal) - DS.Tables(2).Rows(0).Item("CashPay")
+                CashBalance = (CType(TH, GenericTillHeader).OpeningBalance + CashRecTotal) - DS.Tables(2).Rows(0).Item("CashPay")
 
                 Try
                     ' Looks up pickups for this till on its open date. TillDate is compared as
                     ' text in SQL Server style 103 (dd/mm/yyyy), so the format on the right
                     ' must stay dd/MM/yyyy.
-                    CP = New CashPickUps("StoreCode = " & CStr(StoreCode) & " AND TerminalNumber = " & CStr(TerminalNumber) & " AND TillID = " & CStr(TH.TillID) & "AND CONVERT(VARCHAR,TillDate,103)= '" & TH.OpenDate.ToString("dd/MM/yyyy") & "'", Con)
-                    CashPicked = CP.CashPickedUp
+                    CP = New CashPickUps("StoreCode = " & CStr(StoreCode) & " AND TerminalNumber = " & CStr(TerminalNumber) & " AND TillID = " & CStr(CType(TH, GenericTillHeader).TillID) & "AND CONVERT(VARCHAR,TillDate,103)= '" & CType(TH, GenericTillHeader).OpenDate.ToString("dd/MM/yyyy") & "'", Con)
+                    CashPicked = CType(CP, GenericCashPickUps).CashPickedUp
                 Catch ex As CashPickUpsNotFoundException
                     ' No pickup record means nothing was picked up.
                     CashPicked = 0
@@ -895,16 +895,16 @@ Public Class SolriVik
                 ' Cash-flow group: 0 opening balance, 1 cash sales plus cash receipts, 2 cash
                 ' payments, 3 balance, 4 pickups, 5 expected closing. A trailing colon comes
                 ' before the pipe.
-                Result = Result & Format(TH.OpeningBalance, "0.00") & ":" & Format(CashRecTotal, "0.00") & ":" & DS.Tables(2).Rows(0).Item("CashPay") & ":" & Format(CashBalance, "0.00") & ":" & Format(CashPicked, "0.00") & ":" & Format(ClosingBalance, "0.00") & ":" & "|"
+                Result = Result & Format(CType(TH, GenericTillHeader).OpeningBalance, "0.00") & ":" & Format(CashRecTotal, "0.00") & ":" & DS.Tables(2).Rows(0).Item("CashPay") & ":" & Format(CashBalance, "0.00") & ":" & Format(CashPicked, "0.00") & ":" & Format(ClosingBalance, "0.00") & ":" & "|"
                 ' Declared group: 0 to 3 are the cash, coupon, card and cheque values. Fields
                 ' 4 to 6 are the coupon, card-slip and cheque counts. Counts also go through
                 ' "0.00", so 3 coupons prints as 3.00.
-                Result = Result & Format(TH.CashDeclared, "0.00") & ":" & Format(TH.CouponDeclared, "0.00") & ":" & Format(TH.CardDeclared, "0.00") & ":" & Format(TH.ChequeDeclared, "0.00") & ":" & Format(TH.NoOfCouponsDeclared, "0.00") & ":" & Format(TH.NoOfCardSlipsDeclared, "0.00") & ":" & Format(TH.NoOfChequesDeclared, "0.00") & ":" & "|"
+                Result = Result & Format(CType(TH, GenericTillHeader).CashDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).CouponDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).CardDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).ChequeDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).NoOfCouponsDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).NoOfCardSlipsDeclared, "0.00") & ":" & Format(CType(TH, GenericTillHeader).NoOfChequesDeclared, "0.00") & ":" & "|"
 
                 ' A zero denomination total means no cash was declared. Shortages and excesses
                 ' are then all written as zero rather than worked out against a zero
                 ' declaration.
-                If TH.CashDenominationTotal = 0 Then
+                If CType(TH, GenericTillHeader).CashDenominationTotal = 0 Then
                     Result = Result & "0.00:0.00:0.00:0.00|"
                 Else
                     ' Shortage group. Each entry is the amount by which a declared value falls
@@ -913,22 +913,22 @@ Public Class SolriVik
                     ' payments. A negative difference is flipped to positive and anything else
                     ' becomes 0. Example: expected 800, declared 750 gives a cash shortage of
                     ' 50.00. IIf evaluates both branches, so every operand must be numeric.
-                    Result = Result & Format(IIf((TH.CashDeclared - ClosingBalance) < 0, (TH.CashDeclared - ClosingBalance) * -1, 0), "0.00") & ":" & Format(IIf(TH.CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") < 0, (TH.CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales")) * -1, 0), "0.00") & ":" & _
-                                              Format(IIf(TH.CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") < 0, (TH.CardDeclared - DS.Tables(0).Rows(0).Item("CardSales")) * -1, 0), "0.00") & ":" & _
-                                              Format(IIf(TH.ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") < 0, (TH.ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay")) * -1, 0), "0.00") & "|"
+                    Result = Result & Format(IIf((CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) < 0, (CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) * -1, 0), "0.00") & ":" & Format(IIf(CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") < 0, (CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales")) * -1, 0), "0.00") & ":" & _
+                                              Format(IIf(CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") < 0, (CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales")) * -1, 0), "0.00") & ":" & _
+                                              Format(IIf(CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") < 0, (CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay")) * -1, 0), "0.00") & "|"
                 End If
 
-                If TH.CashDenominationTotal = 0 Then
+                If CType(TH, GenericTillHeader).CashDenominationTotal = 0 Then
                     Result = Result & "0.00:0.00:0.00:0.00|"
                 Else
                     ' Excess group, the mirror of the shortages: the positive part of declared
                     ' minus reference. Cash excess is also forced to 0 when the expected
                     ' closing cash is exactly 0. Example: expected 800, declared 850 gives
                     ' 50.00.
-                    Result = Result & Format(IIf(Not ClosingBalance = 0, IIf((TH.CashDeclared - ClosingBalance) > 0, TH.CashDeclared - ClosingBalance, 0), 0), "0.00") & ":" & _
-                                              Format(IIf(TH.CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") > 0, TH.CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales"), 0), "0.00") & ":" & _
-                                              Format(IIf(TH.CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") > 0, TH.CardDeclared - DS.Tables(0).Rows(0).Item("CardSales"), 0), "0.00") & ":" & _
-                                              Format(IIf(TH.ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") > 0, TH.ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay"), 0), "0.00") & "|"
+                    Result = Result & Format(IIf(Not ClosingBalance = 0, IIf((CType(TH, GenericTillHeader).CashDeclared - ClosingBalance) > 0, CType(TH, GenericTillHeader).CashDeclared - ClosingBalance, 0), 0), "0.00") & ":" & _
+                                              Format(IIf(CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales") > 0, CType(TH, GenericTillHeader).CouponDeclared - DS.Tables(0).Rows(0).Item("CouponSales"), 0), "0.00") & ":" & _
+                                              Format(IIf(CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales") > 0, CType(TH, GenericTillHeader).CardDeclared - DS.Tables(0).Rows(0).Item("CardSales"), 0), "0.00") & ":" & _
+                                              Format(IIf(CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay") > 0, CType(TH, GenericTillHeader).ChequeDeclared - DS.Tables(2).Rows(0).Item("ChequePay"), 0), "0.00") & "|"
                 End If
 
                 ' Petty cash is the last group and has no trailing pipe: CashIn:CashOut.
